@@ -28,7 +28,7 @@ Public Class MenuOptions
     End Sub
 
     Private Sub PerformUserEditForm()
-        Dim frm As New xPWC100011
+        Dim frm As New CONSOFT.WinForms.DORVOVIK.Forms.xPWC270010
         ' With a parent form, the screen opens as a non-modal MDI child; otherwise it is a modal
         ' dialog that blocks until closed.
         If ParentForm IsNot Nothing Then
@@ -60,7 +60,7 @@ Public Class MenuOptions
     End Sub
 
     Private Sub PerformPositionConfigurationForm()
-        Dim frm As New xPWC120011
+        Dim frm As New CONSOFT.WinForms.DORVOVIK.Forms.xPWC280010
         If ParentForm IsNot Nothing Then
             frm.MdiParent = ParentForm
             frm.Show()
@@ -70,7 +70,7 @@ Public Class MenuOptions
     End Sub
 
     Private Sub PerformGroupConfigurationForm()
-        Dim frm As New xPWC170011
+        Dim frm As New CONSOFT.WinForms.DORVOVIK.Forms.xPWC290010
         ' Unlike the other screens, the group screen always opens modally, even when a parent form
         ' is set.
         frm.ShowDialog()

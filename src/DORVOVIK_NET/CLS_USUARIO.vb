@@ -1,7 +1,7 @@
 Imports LORVAVEX.PROCNASA.Classes
 Imports LORVAVEX.PROCNASA.DataAccess
 Imports LORVAVEX.PROCNASA.GLOBAL
-Imports LORVAVEX.PROCNASA.GLOBAL.CONFIG
+Imports LORVAVEX.PROCNASA.CONFIG
 Namespace DORVOVIK_NET
 <Serializable()>
 Public Class CLS_USUARIO
@@ -47,13 +47,13 @@ Public Class CLS_USUARIO
             End If
 
             '******************** BOOKS *****************************************************
-            Dim bookObj As LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.MINETRA.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
+            Dim bookObj As LORVAVEX.CONSOFT.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
             '***Inserta en el libro de TabPass.
             If bookObj.Id > 0 And TabNoPass > 0 Then
                 sql = String.Format("select * from dbTabPass where id={0};", TabNoPass)
                 data.SetDataAdapter_(sql)
                 data.DataAdapter.Fill(dta)
-                LORVAVEX.MINETRA.CoreFoundation.eBook.ModFunciones.insertTabPassBook(dta, bookObj.HeaderTableName, bookObj.Id)
+                LORVAVEX.CONSOFT.CoreFoundation.eBook.ModFunciones.insertTabPassBook(dta, bookObj.HeaderTableName, bookObj.Id)
             End If
             '***********************************************************************************
 
@@ -105,13 +105,13 @@ Public Class CLS_USUARIO
             End If
 
             ' ****************** BOOKS *****************************************************
-            Dim bookObj As LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.MINETRA.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
+            Dim bookObj As LORVAVEX.CONSOFT.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
             '***Actualiza en el libro de TabPass.
             If bookObj.Id > 0 Then
                 sql = String.Format("select * from dbTabPass where INICPW='{0}';", SqlText(m_INICIALES))
                 data.SetDataAdapter_(sql)
                 data.DataAdapter.Fill(dta)
-                LORVAVEX.MINETRA.CoreFoundation.eBook.ModFunciones.updateTabPassBook(dta, bookObj.HeaderTableName, bookObj.Id)
+                LORVAVEX.CONSOFT.CoreFoundation.eBook.ModFunciones.updateTabPassBook(dta, bookObj.HeaderTableName, bookObj.Id)
             End If
             '******************************************************************************
 
@@ -247,14 +247,14 @@ Public Class CLS_USUARIO
 
             '******************* BOOKS ****************************************
 
-            Dim bookObj As LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.MINETRA.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
+            Dim bookObj As LORVAVEX.CONSOFT.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
 
             If bookObj.Id > 0 Then
                 '***Elimina en el libro de TabPass.
                 sql = "select * from dbTabPass where id=" & m_ID.ToString & ";"
                 data.SetDataAdapter_(sql)
                 data.DataAdapter.Fill(dta)
-                LORVAVEX.MINETRA.CoreFoundation.eBook.ModFunciones.DeleteTabPassBook(dta, bookObj.HeaderTableName)
+                LORVAVEX.CONSOFT.CoreFoundation.eBook.ModFunciones.DeleteTabPassBook(dta, bookObj.HeaderTableName)
             End If
             '****************************************************************************
 
@@ -275,12 +275,12 @@ Public Class CLS_USUARIO
         Dim data As New CLS_DATA(CONN_STRING_PASS)
 
         Try
-            Dim bookObj As LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.MINETRA.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
+            Dim bookObj As LORVAVEX.CONSOFT.CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New LORVAVEX.CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
             If bookObj.Id > 0 Then
                 sql = "select * from dbTabPass;"
                 data.SetDataAdapter_(sql)
                 data.DataAdapter.Fill(dta)
-                LORVAVEX.MINETRA.CoreFoundation.eBook.ModFunciones.updateTabPassBook(dta, bookObj.HeaderTableName, bookObj.Id)
+                LORVAVEX.CONSOFT.CoreFoundation.eBook.ModFunciones.updateTabPassBook(dta, bookObj.HeaderTableName, bookObj.Id)
             End If
         Catch ex As Exception
             MessageBox.Show("Error en UpdateAllUsersToBook: " & ex.Message)

@@ -88,7 +88,7 @@ Namespace DORVOVIK_NET
                     CONSOFT.CoreFoundation.eBook.ModFunciones.updateGroupsBook(dtGroup, modBook.HeaderTableName, modBook.Id)
                 End If
 
-                m_PERMISOS.SetPermGroup_(mint_)
+                m_PERMISOS.SetPermGroup_(ID)
 
                 Return mint_
             Catch ex As Exception
@@ -99,7 +99,13 @@ Namespace DORVOVIK_NET
         End Function
 
         Public Overrides Function Delete(ByVal Code As String) As Integer
-            Return CInt(SqlHelper.ExecuteScalar(String.Format("Delete dbGroups where GroupName = '{0}' @@Identity", EscapeSql(Code)), LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS))
+            ' The group leaves its book and its permissions with it.
+            Dim modBook As CONSOFT.CoreFoundation.eBOOK.EntityObjects.CLS_BookInfo = New CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book().GetBook(bookName)
+            If modBook.Id > 0 Then
+                CONSOFT.CoreFoundation.eBook.ModFunciones.DeleteGroupsBook(SqlHelper.ExecuteDatatable("SELECT ID FROM dbGROUPS WHERE GROUP_NAME=@CODE", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS, "@CODE", Code), modBook.HeaderTableName)
+            End If
+            SqlHelper.ExecuteNonQuery("DELETE FROM dbREL_PERMISO_GROUP WHERE GROUP_ID IN (SELECT ID FROM dbGROUPS WHERE GROUP_NAME=@CODE)", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS, "@CODE", Code)
+            Return SqlHelper.ExecuteNonQuery(String.Format("Delete dbGroups where GROUP_NAME = '{0}'", EscapeSql(Code)), LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS)
         End Function
 
         Public Shared Function GetGroupByCode(ByVal cCLAVE As String) As CLS_GROUP
@@ -253,7 +259,7 @@ Namespace DORVOVIK_NET
                     CONSOFT.CoreFoundation.eBook.ModFunciones.updateTabPuessBook(dtPuesto, modBook.HeaderTableName, modBook.Id)
                 End If
 
-                m_PERMISOS.SetPermisosPuesto_(mint_)
+                m_PERMISOS.SetPermisosPuesto_(ID)
 
                 Return mint_
             Catch ex As Exception

@@ -24,7 +24,7 @@ Module SubMain
                 _login = aArrgs(0)
                 _password = aArrgs(1)
                 If CLS_USUARIO.ExistUsuario_(_login, _password) Then
-                    PROCNASA.GLOBAL.gUsuario = CLS_USUARIO.GetUsuaurioByLogin_(_login)
+                    PROCNASA.GLOBAL.gUsuario = CLS_USUARIO.GetUsuarioByLogin_(_login)
                 Else
                     MessageBox.Show("No existe el usuario", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     End
