@@ -192,7 +192,7 @@ Namespace DevExpress.XtraBars.Ribbon
                 Dim groupsPanel As New FlowLayoutPanel With {.Dock = DockStyle.Fill}
                 For Each group As RibbonPageGroup In page.Groups
                     Dim box As New GroupBox With {.Text = group.Text, .Name = group.Name, .AutoSize = True}
-                    Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True}
+                    Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True, .WrapContents = False}
                     For Each item As BarItem In group.ItemLinks
                         Dim button As New Button With {.Text = item.Caption, .Name = item.Name, .AutoSize = True}
                         Dim clicked As BarItem = item

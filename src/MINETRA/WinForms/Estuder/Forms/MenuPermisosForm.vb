@@ -12,23 +12,22 @@ Namespace MINETRA.WinForms.Estuder.Forms
         Protected Friend ReadOnly cboSujeto As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Top}
         Protected Friend ReadOnly clbMenu As New CheckedListBox With {.Dock = DockStyle.Fill, .CheckOnClick = True}
         Protected Friend ReadOnly btnGuardar As New Button With {.Text = "Guardar", .Dock = DockStyle.Bottom}
-        Private ReadOnly sujetosSql, relacion, columna As String
+        Private ReadOnly relacion, columna As String
         Private menus As DataTable
 
         Protected Sub New(ByVal titulo As String, ByVal sujetosSql As String, ByVal relacion As String, ByVal columna As String)
             Text = titulo
             Size = New Size(420, 420)
-            Me.sujetosSql = sujetosSql
             Me.relacion = relacion
             Me.columna = columna
+            cboSujeto.DisplayMember = "NOMBRE"
+            cboSujeto.ValueMember = "ID"
+            cboSujeto.DataSource = SqlHelper.ExecuteDatatable(sujetosSql, PROCNASA.CONFIG.CONN_STRING_SIST)
             Controls.AddRange(New Control() {clbMenu, cboSujeto, btnGuardar})
             AddHandler btnGuardar.Click, AddressOf Guardar_Click
         End Sub
 
         Protected Overrides Sub OnLoad(ByVal e As EventArgs)
-            cboSujeto.DisplayMember = "NOMBRE"
-            cboSujeto.ValueMember = "ID"
-            cboSujeto.DataSource = SqlHelper.ExecuteDatatable(sujetosSql, PROCNASA.CONFIG.CONN_STRING_SIST)
             AddHandler cboSujeto.SelectedIndexChanged, AddressOf Mostrar
             Mostrar(Me, e)
             MyBase.OnLoad(e)
