@@ -37,33 +37,42 @@ Public Class Harness
         Dim failure As Exception = Nothing
         Dim ui As New Thread(
             Sub()
+                ' Two timers: one runs the test inside a modal window while the other can still
+                ' close the message boxes that it opens.
                 Dim seen As New HashSet(Of Form)
-                Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
-                AddHandler timer.Tick,
+                Dim boxes As New System.Windows.Forms.Timer With {.Interval = 50}
+                Dim windows As New System.Windows.Forms.Timer With {.Interval = 50}
+                AddHandler boxes.Tick,
                     Sub()
                         For Each window As Form In Application.OpenForms.Cast(Of Form).ToList()
-                            If Not window.Visible OrElse Not seen.Add(window) Then Continue For
                             Dim text As FieldInfo = window.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                            If text IsNot Nothing Then
+                            If text IsNot Nothing AndAlso window.Visible AndAlso seen.Add(window) Then
                                 Messages.Add(CStr(text.GetValue(window)))
-                                window.Close()
-                            ElseIf window.Modal AndAlso onWindow IsNot Nothing Then
-                                Try
-                                    onWindow(window)
-                                Catch ex As Exception
-                                    failure = ex
-                                End Try
                                 window.Close()
                             End If
                         Next
                     End Sub
-                timer.Start()
+                AddHandler windows.Tick,
+                    Sub()
+                        For Each window As Form In Application.OpenForms.Cast(Of Form).ToList()
+                            If onWindow Is Nothing OrElse Not window.Modal OrElse Not window.Visible OrElse window.GetType().Name = "MessageBoxForm" OrElse Not seen.Add(window) Then Continue For
+                            Try
+                                onWindow(window)
+                            Catch ex As Exception
+                                failure = ex
+                            End Try
+                            window.Close()
+                        Next
+                    End Sub
+                boxes.Start()
+                windows.Start()
                 Try
                     body()
                 Catch ex As Exception
                     failure = If(failure, ex)
                 End Try
-                timer.Stop()
+                boxes.Stop()
+                windows.Stop()
             End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
