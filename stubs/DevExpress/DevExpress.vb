@@ -189,10 +189,10 @@ Namespace DevExpress.XtraBars.Ribbon
             Dim tabs As New TabControl With {.Dock = DockStyle.Fill}
             For Each page As RibbonPage In Pages
                 Dim tab As New TabPage(page.Text) With {.Name = page.Name}
-                Dim groupsPanel As New FlowLayoutPanel With {.Dock = DockStyle.Fill}
+                Dim groupsPanel As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False, .AutoScroll = True}
                 For Each group As RibbonPageGroup In page.Groups
-                    Dim box As New GroupBox With {.Text = group.Text, .Name = group.Name, .AutoSize = True}
-                    Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True, .WrapContents = False}
+                    Dim box As New GroupBox With {.Text = group.Text, .Name = group.Name, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink}
+                    Dim buttons As New FlowLayoutPanel With {.Location = New Point(3, 16), .AutoSize = True, .WrapContents = False}
                     For Each item As BarItem In group.ItemLinks
                         Dim button As New Button With {.Text = item.Caption, .Name = item.Name, .AutoSize = True}
                         Dim clicked As BarItem = item
