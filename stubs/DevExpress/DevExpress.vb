@@ -55,10 +55,9 @@ Namespace DevExpress.Utils
         End Function
     End Class
 
+    ''' <summary>The image names; nothing here shows the images, so they are not kept.</summary>
     Public Class ImageKeys
-        Private ReadOnly names As New Dictionary(Of Integer, String)
         Public Sub SetKeyName(index As Integer, name As String)
-            names(index) = name
         End Sub
     End Class
 

@@ -4,7 +4,6 @@ Namespace CONSOFT.CoreFoundation.eBOOK.EntityObjects
     ''' <summary>A record book (dbBOOKS): its ID is 0 when no book has the name.</summary>
     Public Class CLS_BookInfo
         Public Property Id As Integer
-        Public Property BookName As String
         Public Property HeaderTableName As String
     End Class
 End Namespace
@@ -12,7 +11,7 @@ End Namespace
 Namespace CONSOFT.CoreFoundation.eBOOK.BusinessLayer
     Public Class CLS_Book
         Public Function GetBook(ByVal bookName As String) As EntityObjects.CLS_BookInfo
-            Dim book As New EntityObjects.CLS_BookInfo With {.BookName = bookName}
+            Dim book As New EntityObjects.CLS_BookInfo
             Dim dta As DataTable = SqlHelper.ExecuteDatatable("SELECT ID, HEADER_TABLE FROM dbBOOKS WHERE BOOK_NAME=@BOOK_NAME", PROCNASA.CONFIG.CONN_STRING_BOOK, "@BOOK_NAME", bookName)
             If dta.Rows.Count > 0 Then
                 book.Id = CInt(dta.Rows(0)("ID"))

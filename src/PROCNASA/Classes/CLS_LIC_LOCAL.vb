@@ -8,15 +8,13 @@ Namespace PROCNASA.Classes
     ''' </summary>
     Public Class CLS_LIC_LOCAL
         Public ConnectionString As String
-        Private m_CODIGO As String
         Private m_ULTIMO_REFRENDO As Date
 
         ''' <summary>False when this object has no licence row, or when it cannot be read.</summary>
         Public Function ReadLicInfo(ByVal objectId As String) As Boolean
             Try
-                Dim dta As DataTable = SqlHelper.ExecuteDatatable("SELECT CODIGO, ULTIMO_REFRENDO FROM dbLICENCIAS WHERE OBJECT_ID=@OBJECT_ID", ConnectionString, "@OBJECT_ID", objectId)
+                Dim dta As DataTable = SqlHelper.ExecuteDatatable("SELECT ULTIMO_REFRENDO FROM dbLICENCIAS WHERE OBJECT_ID=@OBJECT_ID", ConnectionString, "@OBJECT_ID", objectId)
                 If dta.Rows.Count = 0 Then Return False
-                m_CODIGO = dta.Rows(0)("CODIGO").ToString
                 m_ULTIMO_REFRENDO = CDate(dta.Rows(0)("ULTIMO_REFRENDO"))
                 Return True
             Catch ex As Exception
