@@ -74,6 +74,7 @@ Public Class MenuOptions
         ' Unlike the other screens, the group screen always opens modally, even when a parent form
         ' is set.
         frm.ShowDialog()
+        frm.Dispose()
     End Sub
 
     Private Sub PerformMenuByUserConfigurationForm()

@@ -23,7 +23,7 @@ Public Class PositionGroupTests
         screen.nudDiaFin.Value = 25
         screen.clbDias.SetItemChecked(1, True)
         screen.clbDias.SetItemChecked(6, True)
-        screen.dtpHoraIni.Value = Today.AddHours(7)
+        screen.dtpHoraIni.Value = Today.AddHours(7).AddSeconds(30)
         screen.dtpHoraFin.Value = Today.AddHours(15)
         UserTests.Tick(screen.clbPermisos, permissions)
         screen.btnGuardar.PerformClick()
@@ -35,8 +35,8 @@ Public Class PositionGroupTests
         Save(screen, p & "2", "Dos", 6, p & "B")
         screen.txtClave.Text = p & "1"
         screen.btnBuscar.PerformClick()
-        Assert.Equal({"Uno", "4", "3", "25", "07:00", "15:00", p & "A"}, {screen.txtDescripcion.Text, CStr(screen.nudNivel.Value), CStr(screen.nudDiaIni.Value), CStr(screen.nudDiaFin.Value),
-                     screen.dtpHoraIni.Value.ToString("HH:mm"), screen.dtpHoraFin.Value.ToString("HH:mm"), UserTests.Ticked(screen.clbPermisos)})
+        Assert.Equal({"Uno", "4", "3", "25", "07:00:30", "15:00:00", p & "A"}, {screen.txtDescripcion.Text, CStr(screen.nudNivel.Value), CStr(screen.nudDiaIni.Value), CStr(screen.nudDiaFin.Value),
+                     screen.dtpHoraIni.Value.ToString("HH:mm:ss"), screen.dtpHoraFin.Value.ToString("HH:mm:ss"), UserTests.Ticked(screen.clbPermisos)})
         Assert.Equal({1, 6}, screen.clbDias.CheckedIndices.Cast(Of Integer))
         screen.txtClave.Text = p & "2"
         screen.btnBuscar.PerformClick()

@@ -81,6 +81,11 @@ Public Class UserTests
                 Assert.Equal(Harness.Rows(String.Format(userRow, "dbTABPASS")), Harness.Rows(String.Format(userRow, "dbENC1")))
                 Assert.Equal(PermissionIds("US2", "US3"), Harness.Rows("SELECT PERMISO_ID FROM dbREL_PERMISO_USER WHERE USER_ID=@ID ORDER BY PERMISO_ID", "@ID", id))
 
+                ' A user without a group relation row is still found.
+                SqlHelper.ExecuteNonQuery("DELETE FROM dbREL_GROUP_USER WHERE USER_ID=" & id, CONFIG.CONN_STRING_PASS)
+                screen.btnBuscar.PerformClick()
+                Assert.Equal({"Registro guardado", "Juan P. Ruiz"}, {Harness.Messages.Last(), screen.txtDescripcion.Text})
+
                 screen.btnEliminar.PerformClick()
                 For Each table As String In {"dbTABPASS WHERE ID", "dbENC1 WHERE ID", "dbREL_GROUP_USER WHERE USER_ID", "dbREL_PERMISO_USER WHERE USER_ID"}
                     Assert.Equal(0, Harness.Query("SELECT * FROM " & table & "=@ID", "@ID", id).Rows.Count)

@@ -193,7 +193,7 @@ Public Class CLS_USUARIO
         GetUsuarioByIniciales_ = Nothing
 
         Try
-            GetUsuarioByIniciales_ = GetUsuario_("SELECT a.*,b.GROUP_ID,c.CVEPUESS,d.GROUP_NAME FROM dbTABPASS a FULL OUTER JOIN dbREL_GROUP_USER b ON a.id=b.user_id INNER JOIN dbTABPUESS c ON a.puesto=c.id INNER JOIN dbGROUPS d ON b.GROUP_ID=d.id WHERE  a.INICPW='" & SqlText(cINICIALES) & "';")
+            GetUsuarioByIniciales_ = GetUsuario_("SELECT a.*,b.GROUP_ID,c.CVEPUESS,d.GROUP_NAME FROM dbTABPASS a FULL OUTER JOIN dbREL_GROUP_USER b ON a.id=b.user_id INNER JOIN dbTABPUESS c ON a.puesto=c.id LEFT OUTER JOIN dbGROUPS d ON b.GROUP_ID=d.id WHERE  a.INICPW='" & SqlText(cINICIALES) & "';")
         Catch ex As Exception
             MessageBox.Show("Error en CLS_USUARIO.GetUsuarioByIniciales_: " & ex.Message)
         End Try
@@ -209,7 +209,7 @@ Public Class CLS_USUARIO
             GetUsuarioByLogin_ = GetUsuario_("SELECT a.*,b.GROUP_ID,c.CVEPUESS,d.GROUP_NAME " & _
                                              "FROM dbTABPASS a FULL OUTER JOIN dbREL_GROUP_USER b " & _
                                              "ON a.id=b.user_id INNER JOIN dbTABPUESS c " & _
-                                             "ON a.puesto=c.id INNER JOIN dbGROUPS d ON b.GROUP_ID=d.id " & _
+                                             "ON a.puesto=c.id LEFT OUTER JOIN dbGROUPS d ON b.GROUP_ID=d.id " & _
                                              "WHERE a.LOGIN='" & SqlText(cLOGIN) & "';")
         Catch ex As Exception
             MessageBox.Show("Error en CLS_USUARIO.GetUsuarioByLogin_: " & ex.Message)
@@ -225,7 +225,7 @@ Public Class CLS_USUARIO
             GetUsuarioById_ = GetUsuario_("SELECT a.*,b.GROUP_ID,c.CVEPUESS,d.GROUP_NAME " & _
                                              "FROM dbTABPASS a FULL OUTER JOIN dbREL_GROUP_USER b " & _
                                              "ON a.id=b.user_id INNER JOIN dbTABPUESS c " & _
-                                             "ON a.puesto=c.id INNER JOIN dbGROUPS d ON b.GROUP_ID=d.id " & _
+                                             "ON a.puesto=c.id LEFT OUTER JOIN dbGROUPS d ON b.GROUP_ID=d.id " & _
                                              "WHERE a.id=" & Id & ";")
         Catch ex As Exception
             MessageBox.Show(String.Format("Error en CLS_USUARIO.GetUsuarioById_: {0}", ex.Message))

@@ -215,7 +215,7 @@ Namespace DORVOVIK_NET
 
             Try
 
-                mint_ = CInt(SqlHelper.ExecuteScalar("INSERT INTO dbTABPUESS (CVEPUESS,DESPUESS,NIVEL,DIAINI,DIAFIN,DIAS,HORAINI,HORAFIN) VALUES ('" & EscapeSql(Clave) & "','" & EscapeSql(Descripcion) & "'," & m_NIVEL.ToString & "," & m_DIAINI.ToString & "," & m_DIAFIN.ToString & ",'" & EscapeSql(m_DIAS) & "','" & m_HORAINI.ToShortTimeString & "','" & m_HORAFIN.ToShortTimeString & "') SELECT @@IDENTITY As 'Identity'", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS))
+                mint_ = CInt(SqlHelper.ExecuteScalar("INSERT INTO dbTABPUESS (CVEPUESS,DESPUESS,NIVEL,DIAINI,DIAFIN,DIAS,HORAINI,HORAFIN) VALUES ('" & EscapeSql(Clave) & "','" & EscapeSql(Descripcion) & "'," & m_NIVEL.ToString & "," & m_DIAINI.ToString & "," & m_DIAFIN.ToString & ",'" & EscapeSql(m_DIAS) & "','" & Format(m_HORAINI, "HH:mm:ss") & "','" & Format(m_HORAFIN, "HH:mm:ss") & "') SELECT @@IDENTITY As 'Identity'", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS))
 
                 Dim clsBook As New CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book
                 Dim modBook As CONSOFT.CoreFoundation.eBOOK.EntityObjects.CLS_BookInfo = clsBook.GetBook(bookName)

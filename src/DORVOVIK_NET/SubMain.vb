@@ -22,7 +22,7 @@ Module SubMain
             ' option name, and anything after that is extra parameters.
             If aArrgs.Length > 0 Then
                 _login = aArrgs(0)
-                _password = aArrgs(1)
+                If aArrgs.Length > 1 Then _password = aArrgs(1)
                 If CLS_USUARIO.ExistUsuario_(_login, _password) Then
                     PROCNASA.GLOBAL.gUsuario = CLS_USUARIO.GetUsuarioByLogin_(_login)
                 Else
@@ -114,7 +114,7 @@ Module SubMain
 
             Try
                 ' Opening and closing the connection only proves the database can be reached.
-                _Conn = New SqlConnection(PROCNASA.GLOBAL.CONFIG.PassConnectionString)
+                _Conn = New SqlConnection(PROCNASA.GLOBAL.CONFIG.SystemConnectionString)
                 _Conn.Open()
                 _Conn.Close()
             Catch Err As Exception

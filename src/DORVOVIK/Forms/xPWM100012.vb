@@ -23,6 +23,7 @@ Public Class xPWM100012
                     newForm.Show()
                 Else
                     newForm.ShowDialog()
+                    newForm.Dispose()
                 End If
             Catch ex As Exception
                 ' The handler name in the message shows which menu item failed.
