@@ -26,7 +26,7 @@ Namespace DORVOVIK_NET
         End Function
 
         Public Overrides Function Insert() As Integer
-            Dim mint_ As Integer, mGroupId As Integer
+            Dim newId As Integer, bookId As Integer
             Dim dtGroup As New DataTable
             Dim cSql As String
             Dim clsData As New CLS_DATA(LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS)
@@ -34,32 +34,32 @@ Namespace DORVOVIK_NET
             Try
 
                 ' The batch inserts the row and then selects @@IDENTITY. ExecuteScalar returns
-                ' that first column, so mint_ holds the new ID. STATUS and CREATE_USER are always
+                ' that first column, so newId holds the new ID. STATUS and CREATE_USER are always
                 ' written as 0.
-                mint_ = CInt(SqlHelper.ExecuteScalar("INSERT INTO dbGROUPS (GROUP_NAME,GROUP_DESCRIPTION,STATUS,NIVEL,DIAINI,DIAFIN,DIAS,HORAINI,HORAFIN,CREATE_DATE,CREATE_USER) VALUES " & _
+                newId = CInt(SqlHelper.ExecuteScalar("INSERT INTO dbGROUPS (GROUP_NAME,GROUP_DESCRIPTION,STATUS,NIVEL,DIAINI,DIAFIN,DIAS,HORAINI,HORAFIN,CREATE_DATE,CREATE_USER) VALUES " & _
                                                      "('" & EscapeSql(Clave) & "','" & EscapeSql(Descripcion) & "',0," & m_NIVEL.ToString & "," & m_DIAINI.ToString & "," & m_DIAFIN.ToString & ",'" & EscapeSql(m_DIAS) & "','" & Format(m_HORAINI, "HH:mm:ss") & "','" & Format(m_HORAFIN, "HH:mm:ss") & "',getDate(),0);" & _
                                                      "SELECT @@IDENTITY As 'Identity'", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS))
 
                 Dim clsBook As New CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book
-                mGroupId = clsBook.GetId(bookName)
+                bookId = clsBook.GetId(bookName)
                 ' The book copy and its reload run only when the book exists and the insert
                 ' returned a positive ID.
-                If mGroupId > 0 And mint_ > 0 Then
+                If bookId > 0 And newId > 0 Then
                     ' The row is read back rather than built from the fields, so the book also
                     ' gets values set by the server, such as CREATE_DATE from getDate().
-                    cSql = "select * from dbGroups where id=" & mint_ & ";"
+                    cSql = "select * from dbGroups where id=" & newId & ";"
                     clsData.SetDataAdapter_(cSql)
                     clsData.DataAdapter.Fill(dtGroup)
                     ' The header table name is built from the book ID here, so book ID 12 gives
                     ' "dbENC12". Update reads HeaderTableName from the book instead.
-                    CONSOFT.CoreFoundation.eBook.ModFunciones.insertGroupsBook(dtGroup, "dbENC" & mGroupId, mGroupId)
+                    CONSOFT.CoreFoundation.eBook.ModFunciones.insertGroupsBook(dtGroup, "dbENC" & bookId, bookId)
                 End If
 
                 ' Permissions are set after the book copy and use the new ID. They are not reached
                 ' if the insert throws.
-                m_PERMISOS.SetPermGroup_(mint_)
+                m_PERMISOS.SetPermGroup_(newId)
 
-                Return mint_
+                Return newId
             Catch ex As Exception
                 MessageBox.Show("Error en CLS_GROUP.Insert: " & ex.Message)
                 ' In an Integer function, Nothing comes back as 0. Callers therefore see 0 after
@@ -69,14 +69,14 @@ Namespace DORVOVIK_NET
         End Function
 
         Public Overrides Function Update() As Integer
-            Dim mint_ As Integer
+            Dim rowsUpdated As Integer
             Dim dtGroup As New DataTable
             Dim cSql As String
             Dim clsData As New CLS_DATA(LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS)
 
             Try
 
-                mint_ = SqlHelper.ExecuteNonQuery("UPDATE dbGROUPS SET GROUP_DESCRIPTION='" & EscapeSql(Descripcion) & "',NIVEL=" & m_NIVEL.ToString & ",DIAINI=" & m_DIAINI.ToString & ",DIAFIN=" & m_DIAFIN.ToString & ",DIAS='" & EscapeSql(m_DIAS) & "',HORAINI='" & Format(m_HORAINI, "HH:mm:ss") & "',HORAFIN='" & Format(m_HORAFIN, "HH:mm:ss") & "' " & _
+                rowsUpdated = SqlHelper.ExecuteNonQuery("UPDATE dbGROUPS SET GROUP_DESCRIPTION='" & EscapeSql(Descripcion) & "',NIVEL=" & m_NIVEL.ToString & ",DIAINI=" & m_DIAINI.ToString & ",DIAFIN=" & m_DIAFIN.ToString & ",DIAS='" & EscapeSql(m_DIAS) & "',HORAINI='" & Format(m_HORAINI, "HH:mm:ss") & "',HORAFIN='" & Format(m_HORAFIN, "HH:mm:ss") & "' " & _
                                                       " WHERE GROUP_NAME='" & EscapeSql(Clave) & "';", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS)
 
                 Dim clsBook As New CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book
@@ -90,7 +90,7 @@ Namespace DORVOVIK_NET
 
                 m_PERMISOS.SetPermGroup_(ID)
 
-                Return mint_
+                Return rowsUpdated
             Catch ex As Exception
                 MessageBox.Show("Error en CLS_GROUP.Update: " & ex.Message)
                 Return Nothing
@@ -208,30 +208,30 @@ Namespace DORVOVIK_NET
         End Function
 
         Public Overrides Function Insert() As Integer
-            Dim mint_ As Integer
+            Dim newId As Integer
             Dim dtPuesto As New DataTable
             Dim cSql As String
             Dim clsData As New CLS_DATA(LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS)
 
             Try
 
-                mint_ = CInt(SqlHelper.ExecuteScalar("INSERT INTO dbTABPUESS (CVEPUESS,DESPUESS,NIVEL,DIAINI,DIAFIN,DIAS,HORAINI,HORAFIN) VALUES ('" & EscapeSql(Clave) & "','" & EscapeSql(Descripcion) & "'," & m_NIVEL.ToString & "," & m_DIAINI.ToString & "," & m_DIAFIN.ToString & ",'" & EscapeSql(m_DIAS) & "','" & Format(m_HORAINI, "HH:mm:ss") & "','" & Format(m_HORAFIN, "HH:mm:ss") & "') SELECT @@IDENTITY As 'Identity'", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS))
+                newId = CInt(SqlHelper.ExecuteScalar("INSERT INTO dbTABPUESS (CVEPUESS,DESPUESS,NIVEL,DIAINI,DIAFIN,DIAS,HORAINI,HORAFIN) VALUES ('" & EscapeSql(Clave) & "','" & EscapeSql(Descripcion) & "'," & m_NIVEL.ToString & "," & m_DIAINI.ToString & "," & m_DIAFIN.ToString & ",'" & EscapeSql(m_DIAS) & "','" & Format(m_HORAINI, "HH:mm:ss") & "','" & Format(m_HORAFIN, "HH:mm:ss") & "') SELECT @@IDENTITY As 'Identity'", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS))
 
                 Dim clsBook As New CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book
                 Dim modBook As CONSOFT.CoreFoundation.eBOOK.EntityObjects.CLS_BookInfo = clsBook.GetBook(bookName)
                 ' The book copy runs only when the book exists and the insert returned a positive
                 ' ID.
-                If modBook.Id > 0 And mint_ > 0 Then
-                    cSql = "select * from dbTabPuess where id=" & mint_ & ";"
+                If modBook.Id > 0 And newId > 0 Then
+                    cSql = "select * from dbTabPuess where id=" & newId & ";"
                     clsData.SetDataAdapter_(cSql)
                     clsData.DataAdapter.Fill(dtPuesto)
                     CONSOFT.CoreFoundation.eBook.ModFunciones.insertTabPuessBook(dtPuesto, modBook.HeaderTableName, modBook.Id)
                 End If
 
                 ' Permissions are assigned by the new ID after the book copy.
-                m_PERMISOS.SetPermisosPuesto_(mint_)
+                m_PERMISOS.SetPermisosPuesto_(newId)
 
-                Return mint_
+                Return newId
 
             Catch ex As Exception
                 MessageBox.Show("Error en CLS_POSITION.Insert: " & ex.Message)
@@ -240,14 +240,14 @@ Namespace DORVOVIK_NET
         End Function
 
         Public Overrides Function Update() As Integer
-            Dim mint_ As Integer
+            Dim rowsUpdated As Integer
             Dim dtPuesto As New DataTable
             Dim cSql As String
             Dim clsData As New CLS_DATA(LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS)
 
             Try
 
-                mint_ = SqlHelper.ExecuteNonQuery("UPDATE dbTABPUESS SET DESPUESS='" & EscapeSql(Descripcion) & "',NIVEL=" & m_NIVEL.ToString & ",DIAINI=" & m_DIAINI.ToString & ",DIAFIN=" & m_DIAFIN.ToString & ",DIAS='" & EscapeSql(m_DIAS) & "',HORAINI='" & Format(m_HORAINI, "HH:mm:ss") & "',HORAFIN='" & Format(m_HORAFIN, "HH:mm:ss") & "' " & _
+                rowsUpdated = SqlHelper.ExecuteNonQuery("UPDATE dbTABPUESS SET DESPUESS='" & EscapeSql(Descripcion) & "',NIVEL=" & m_NIVEL.ToString & ",DIAINI=" & m_DIAINI.ToString & ",DIAFIN=" & m_DIAFIN.ToString & ",DIAS='" & EscapeSql(m_DIAS) & "',HORAINI='" & Format(m_HORAINI, "HH:mm:ss") & "',HORAFIN='" & Format(m_HORAFIN, "HH:mm:ss") & "' " & _
                                                       " WHERE CVEPUESS='" & EscapeSql(Clave) & "';", LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_PASS)
 
                 Dim clsBook As New CONSOFT.CoreFoundation.eBOOK.BusinessLayer.CLS_Book
@@ -261,7 +261,7 @@ Namespace DORVOVIK_NET
 
                 m_PERMISOS.SetPermisosPuesto_(ID)
 
-                Return mint_
+                Return rowsUpdated
             Catch ex As Exception
                 MessageBox.Show("Error en CLS_POSITION.Update: " & ex.Message)
                 Return Nothing
