@@ -95,11 +95,9 @@ Public Class CLS_USUARIO
                                       "WHERE INICPW='" & SqlText(m_INICIALES) & "';", CONN_STRING_PASS)
 
             If retVal > 0 Then
-                Dim retval1 As Integer
-                retval1 = MyBase.Id
-                SqlHelper.ExecuteNonQuery("BEGIN TRAN;DELETE dbREL_GROUP_USER where USER_ID=" & retval1 & _
+                SqlHelper.ExecuteNonQuery("BEGIN TRAN;DELETE dbREL_GROUP_USER where USER_ID=" & MyBase.Id & _
                 ";INSERT INTO dbRel_GROUP_USER (GROUP_ID,USER_ID,STATUS,CREATE_DATE,CREATE_USER) VALUES (" & _
-                GroupId & "," & retval1 & _
+                GroupId & "," & MyBase.Id & _
                 ",0,getDate(),'" & gUsuario.ID & "');" & _
                 "COMMIT TRAN;", CONN_STRING_PASS)
             End If
